@@ -5,7 +5,7 @@ Imports System.Threading
 Public Class IcBox
     ''' <summary>
     ''' Shared, so every IcBox instance drives the same port; initialize on any instance
-    ''' replaces it for all.
+    ''' closes it and replaces it for all.
     ''' </summary>
     Private Shared _serialPort As SerialPort
     Private Shared receiveBuffer As String
@@ -28,6 +28,7 @@ Public Class IcBox
     Public Function initialize(ByVal portName As String) As Boolean
 
         Try
+            If _serialPort IsNot Nothing Then _serialPort.Close()
             _serialPort = New SerialPort()
 
             If (portName <> "") Then

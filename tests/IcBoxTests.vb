@@ -6,11 +6,12 @@ Public Class IcBoxTests
     Private ReadOnly box As New IcBox()
 
     ''' <summary>Starts the box stand-in and opens IcBox on its line, as a caller would.</summary>
-    Private Sub OpenBox()
+    Private Function OpenBox() As String
         Dim port As String = device.Start()
         Assert.True(box.initialize(port))
         Assert.True(box.openCom(port))
-    End Sub
+        Return port
+    End Function
 
     <Fact>
     Public Sub GetPortsGivesTheMachinesPortNames()
@@ -28,10 +29,15 @@ Public Class IcBoxTests
 
     <Fact>
     Public Sub ConnectOpensAndClosesTheLine()
-        OpenBox()
+        Dim port As String = OpenBox()
         Assert.True(box.isConnected())
+        ' initialize again closes the open port, so closeCom then frees the line.
+        Assert.True(box.initialize(port))
+        Assert.True(box.openCom(port))
         Assert.True(box.closeCom())
         Assert.False(box.isConnected())
+        ' Only the stand-in's own end of the line is still open in this process.
+        Assert.Equal(1, IO.Directory.GetFiles("/proc/self/fd").Count(Function(f) New IO.FileInfo(f).LinkTarget = port))
     End Sub
 
     <Fact>
