@@ -89,12 +89,12 @@ Public Class IcBox
     End Function
 
     ''' <summary>
-    ''' Every command ends in CR LF. The empty strings add nothing.
+    ''' Every command ends in CR LF.
     ''' </summary>
-    Private Function SendCommand(ByVal commando As String) As Boolean
+    Private Function SendCommand(ByVal command As String) As Boolean
         Try
             If (_serialPort IsNot Nothing) Then
-                _serialPort.Write(commando + "" & vbCr & vbLf & "")
+                _serialPort.Write(command & vbCrLf)
                 Return True
             End If
         Catch e As Exception
