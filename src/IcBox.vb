@@ -194,7 +194,6 @@ Public Class IcBox
     Public Function checkConnectionStatus() As Boolean
         'CX? does not exist
 
-        Dim retValue As Boolean = False
         Dim dataReceive As String
 
         dataReceive = ""
@@ -220,7 +219,6 @@ Public Class IcBox
 
     Public Function dialNumber(ByVal numero As String) As Boolean
 
-        Dim retValue As Boolean = False
         Dim dataReceive As String
         dataReceive = ""
 
@@ -255,7 +253,6 @@ Public Class IcBox
         'roger = OC_RX_ROGER
 
         Dim dataReceive As String
-        Dim retValue As String = ""
         dataReceive = ""
 
         If (msecsTimeout = 0) Then
@@ -267,9 +264,6 @@ Public Class IcBox
                 dataReceive = ReceiveSerial(msecsTimeout)
                 Console.WriteLine("Resposta Evento: " & dataReceive)
             End If
-
-            retValue = dataReceive
-
         Catch e As Exception
             Console.WriteLine(e.Message)
         End Try
@@ -306,7 +300,6 @@ Public Class IcBox
 
     Public Function setRXLevel(ByVal RXlevel As Integer) As Boolean
         Dim dataReceive As String
-        Dim retValue As Boolean = False
         dataReceive = ""
 
         Try
@@ -353,7 +346,6 @@ Public Class IcBox
 
     Public Function setRXMode(ByVal RXmode As Integer) As Boolean
         Dim dataReceive As String
-        Dim retValue As Boolean = False
         dataReceive = ""
 
         Try
@@ -398,7 +390,6 @@ Public Class IcBox
 
     Public Function setId(ByVal id As String) As Boolean
         Dim dataReceive As String
-        Dim retValue As Boolean = False
         dataReceive = ""
 
         Try
