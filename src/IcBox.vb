@@ -15,9 +15,7 @@ Public Class IcBox
     End Sub
 
     Public Function GetPorts() As Array
-        Dim ports As Array
-        ports = System.IO.Ports.SerialPort.GetPortNames()
-        Return ports
+        Return SerialPort.GetPortNames()
     End Function
 
     ''' <summary>
@@ -70,7 +68,7 @@ Public Class IcBox
     ''' Has no Try, so it throws if initialize was never called.
     ''' </summary>
     Public Function closeCom() As Boolean
-        If _serialPort.IsOpen = True Then
+        If _serialPort.IsOpen Then
             _serialPort.Close()
         End If
         Return True
