@@ -105,16 +105,16 @@ Public Class IcBox
 
     ''' <summary>
     ''' Polls every 50 ms until a CR arrives or the timeout passes, so one call can run up to
-    ''' about 50 ms past the timeout. Ticks / 10000 converts 100 ns ticks to milliseconds. For
+    ''' about 50 ms past the timeout. Times are in milliseconds. For
     ''' example, a timeout of 500 allows about ten polls. Anything read after the CR in the same
     ''' read is kept in the result. It returns "" when nothing arrives.
     ''' </summary>
     Private Function ReceiveSerial(ByVal timeout As Integer) As String
 
-        Dim llTicks As Long = DateTime.Now.Ticks / 10000
+        Dim startMilliseconds As Long = DateTime.Now.Ticks / TimeSpan.TicksPerMillisecond
         Dim bStop As Boolean = False
         Dim dataReceive As String
-        Console.WriteLine("ticks_inicio: " & llTicks)
+        Console.WriteLine("ticks_inicio: " & startMilliseconds)
         ' A timeout of 0 means 500 ms.
         If timeout = 0 Then
             timeout = 500
@@ -129,9 +129,9 @@ Public Class IcBox
                         Exit While
                     End If
                     Thread.Sleep(50)
-                    bStop = System.DateTime.Now.Ticks / 10000 - llTicks >= timeout
+                    bStop = DateTime.Now.Ticks / TimeSpan.TicksPerMillisecond - startMilliseconds >= timeout
                 End While
-                Console.WriteLine("ticks_fim: " & DateTime.Now.Ticks / 10000)
+                Console.WriteLine("ticks_fim: " & DateTime.Now.Ticks / TimeSpan.TicksPerMillisecond)
                 Console.WriteLine("ReceivedSerial2: " & dataReceive)
 
                 If (dataReceive Is Nothing) Then
